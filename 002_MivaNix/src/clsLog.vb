@@ -22,6 +22,10 @@ Public Class clsLog
 
     Public Sub New()
         MyBase.New("clsLog")
+        ' The source builds its listeners from the host's configuration on first use. Building
+        ' them first lets the configured route take this instance as it registers, so the
+        ' registry is free again for the next one.
+        trace.Listeners.Count.ToString()
         SynchronizedTraceListener.AddListener(Me)
 
         ' Old daily files are purged once, before this instance writes any new ones.
