@@ -259,6 +259,19 @@ Public Class MainForm
         End If
     End Sub
 
+    ''' <summary>
+    ''' An upload reads an existing file, a download writes one; the chosen path goes into
+    ''' configPath.
+    ''' </summary>
+    Private Sub configBrowse_Click(sender As Object, e As EventArgs) Handles configBrowse.Click
+        Using dialog As FileDialog = If(uploadConfig.Checked, New OpenFileDialog(), New SaveFileDialog())
+            dialog.FileName = configPath.Text
+            If dialog.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+                configPath.Text = dialog.FileName
+            End If
+        End Using
+    End Sub
+
     Private Sub switch_Configured(sender As Object, e As ExceptionEventArgs)
         If e.Exception IsNot Nothing Then
             Trace.Write(nl + nl + e.Exception.ToString() + nl + nl)
