@@ -16,8 +16,8 @@ for tests in 002_MivaNix/tests 001_lwswitch/tests; do
     [ -f "$out/$name.dll" ] || continue
     # Beside the test assembly, the runner makes Application.StartupPath that folder.
     cp "$runner"/* "$out"/
-    timeout 1500 xvfb-run -a mono "$out/xunit.console.exe" "$out/$name.dll" -parallel none -noshadow | tee /tmp/xunit-$name.txt
-    summary=$(grep -E "^ +$name +Total:" /tmp/xunit-$name.txt)
+    timeout 1500 xvfb-run -a mono "$out/xunit.console.exe" "$out/$name.dll" -parallel none -noshadow | tee "$out/xunit.txt"
+    summary=$(grep -E "^ +$name +Total:" "$out/xunit.txt")
     if [ -z "$summary" ]; then failed=$((failed + 1)); continue; fi
     total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary")
     bad=$(sed -E 's/.*Errors: ([0-9]+), Failed: ([0-9]+).*/\1 + \2/' <<<"$summary")

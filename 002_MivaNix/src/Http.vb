@@ -293,7 +293,7 @@ Public NotInheritable Class Http
             value = key_value.Value
 
             ' Add the boundary and header
-            contentLength += (partHeaderBytes.Length + key.Length + partClosingBytes.Length)
+            contentLength += (partHeaderBytes.Length + Text.Encoding.UTF8.GetByteCount(key) + partClosingBytes.Length)
 
             If TypeOf value Is String Then
                 Dim str As String = DirectCast(value, String)
@@ -326,7 +326,7 @@ Public NotInheritable Class Http
                 End If
 
                 ' Add the filename, headers, and file length
-                contentLength += (partFilenameBytes.Length + file.Name.Length + partClosingBytes.Length + partDataBytes.Length + file.Length)
+                contentLength += (partFilenameBytes.Length + Text.Encoding.UTF8.GetByteCount(file.Name) + partClosingBytes.Length + partDataBytes.Length + file.Length)
 
             Else
                 ' Form data type is not supported

@@ -128,7 +128,7 @@ Public Class clsLog
         pnode = m_Messages.CreateElement("severity")
         pnode.AppendChild(m_Messages.CreateTextNode(severity.ToString))
         node.AppendChild(pnode)
-        timeText = Now.ToString("MMM dd hh:mm:ss")
+        timeText = Now.ToString("MMM dd HH:mm:ss")
         pnode = m_Messages.CreateElement("time")
         pnode.AppendChild(m_Messages.CreateTextNode(timeText))
         node.AppendChild(pnode)
