@@ -29,39 +29,33 @@ Public Class DeviceTests
 
     Private ReadOnly amc As clsAmc = UiThread.Amc
 
-    Private Function Node(id As String) As XmlNode
-        Return amc.DeviceInfo.SelectSingleNode("devices/dratarelDevice[@id='" & id & "']")
-    End Function
-
     ''' <summary>
     ''' Puts the device into the list and reads its information, as a program does for a device it
     ''' found; waits until the engine has nothing left to do.
     ''' </summary>
     Private Sub Refresh(id As String)
-        UiThread.Invoke(Sub()
-                            If Node(id) Is Nothing Then amc.DeviceInfo.DocumentElement.AppendChild(amc.CreateUnknownDeviceNode(id))
-                            amc.RefreshDeviceInformation(id)
-                        End Sub)
+        If Device(id) Is Nothing Then AddDevice(id)
+        UiThread.Invoke(Sub() amc.RefreshDeviceInformation(id))
         Assert.True(UiThread.WaitFor(Function() amc.Tasks.Count = 0))
     End Sub
 
     Private Function Logged(text As String) As Boolean
-        Return amc.GetLog().SelectNodes("messages/message/description[contains(., '" & text & "')]").Count > 0
+        Return LogLines().Any(Function(line) line.Contains(text))
     End Function
 
     <Fact>
     Public Sub DeviceInformationAndConfigurationAreRead()
         Using New StandInDevice("127.0.0.21 studio-b")
             Refresh("127.0.0.21")
-            Assert.True(UiThread.WaitFor(Function() Node("127.0.0.21").SelectNodes("configuration/audioSources/port").Count = 2))
-            Dim device As XmlNode = Node("127.0.0.21")
-            Assert.Equal("StandIn xNode", device("deviceType").InnerText)
-            Assert.Equal("http://127.0.0.21/icon.png", device("icon").InnerText)
-            Assert.Equal("1.2.3", device.SelectSingleNode("softwareTable/softwareRunning").InnerText)
-            Assert.Equal("studio-b", device("hostName").InnerText)
+            Assert.True(UiThread.WaitFor(Function() Device("127.0.0.21").SelectNodes("configuration/audioSources/port").Count = 2))
+            Dim node As XmlNode = Device("127.0.0.21")
+            Assert.Equal("StandIn xNode", node("deviceType").InnerText)
+            Assert.Equal("http://127.0.0.21/icon.png", node("icon").InnerText)
+            Assert.Equal("1.2.3", node.SelectSingleNode("softwareTable/softwareRunning").InnerText)
+            Assert.Equal("studio-b", node("hostName").InnerText)
             Assert.True(IO.File.Exists(IO.Path.Combine(IO.Path.GetDirectoryName(AppData.LogPath()), "Icons", "StandIn xNode 1.2.3.png")))
-            Assert.Equal("studio-b 1", device.SelectSingleNode("configuration/audioSources/port[id='1']/name").InnerText)
-            Assert.Equal("2", device.SelectSingleNode("configuration/audioDestinations/port[id='2']/channel").InnerText)
+            Assert.Equal("studio-b 1", node.SelectSingleNode("configuration/audioSources/port[id='1']/name").InnerText)
+            Assert.Equal("2", node.SelectSingleNode("configuration/audioDestinations/port[id='2']/channel").InnerText)
             Assert.True(Logged("127.0.0.21 get configuration completed"))
         End Using
     End Sub
@@ -70,8 +64,8 @@ Public Class DeviceTests
     Public Sub DriverIsKnownByLwrpAlone()
         Using New StandInDevice("127.0.0.22 driver-pc --driver")
             Refresh("127.0.0.22")
-            Assert.Equal("IP-Audio Driver for Windows", Node("127.0.0.22")("deviceType").InnerText)
-            Assert.Equal("driver-pc", Node("127.0.0.22")("hostName").InnerText)
+            Assert.Equal("IP-Audio Driver for Windows", Device("127.0.0.22")("deviceType").InnerText)
+            Assert.Equal("driver-pc", Device("127.0.0.22")("hostName").InnerText)
         End Using
     End Sub
 
@@ -110,8 +104,8 @@ Public Class DeviceTests
     <Fact>
     Public Sub DeviceThatDoesNotAnswerGetsNoTypeNorBackup()
         Refresh("127.0.0.25")
-        Assert.Null(Node("127.0.0.25")("deviceType"))
-        Assert.Null(Node("127.0.0.25")("configuration"))
+        Assert.Null(Device("127.0.0.25")("deviceType"))
+        Assert.Null(Device("127.0.0.25")("configuration"))
         Dim doc As XmlDocument = clsOperationList.CreateOperationList()
         Assert.Null(amc.CreateOperationNode_ConfigurationBackup(doc, "127.0.0.25"))
     End Sub
