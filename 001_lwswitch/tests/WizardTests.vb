@@ -5,7 +5,7 @@
 Public Class WizardTests
     Implements IDisposable
 
-    Private Const TelnetPassword = "secret", EnablePassword = "cisco"
+    Private Const TelnetPassword = "secret", EnablePassword = "enable1"
     Private ReadOnly standIn As Process
     Private ReadOnly tcpPort As Integer = FreePort()
     Private form As MainForm

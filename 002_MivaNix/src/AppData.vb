@@ -55,7 +55,7 @@ Public Class FirmwareInfo
     End Property
 
     ''' <summary>
-    ''' Reads the version from the file name, such as "1.2.3b" from "xnode_1.2-3b.upd". False when
+    ''' Reads the version from the file name, such as "1.2.3b" from "node_1.2-3b.upd". False when
     ''' the name holds none.
     ''' </summary>
     Public Shared Function TryParse(ByVal path As String, ByRef info As FirmwareInfo) As Boolean

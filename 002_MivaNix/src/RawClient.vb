@@ -39,6 +39,8 @@ Public Class RawClient
                 RaiseEvent ReadLine(Me, New EventArgs(Of String)(line))
                 line = reader.ReadLine()
             End While
+        Catch ex As Exception When (Threading.Thread.CurrentThread.ThreadState And Threading.ThreadState.AbortRequested) <> 0
+            ' This thread is being aborted, as Mono does at process exit: that is no failure of the connection.
         Catch ex As Exception
             RaiseEvent ExceptionThrown(Me, New ExceptionEventArgs(ex))
         End Try

@@ -9,7 +9,7 @@ Public Class TaskTests
         "function ConfigurationBackup(id, conf) { AMC.AMCProgressInformation('reading ' + id);" &
         " var e = conf.AppendChild(conf.CreateElement('configuration')); e.SetAttribute('format', 'LWRP');" &
         " e.AppendChild(conf.CreateElement('audioSources')).AppendChild(conf.CreateElement('lwrpCommand')).InnerText = '" & Source & "'; }" & vbLf &
-        "function ConfigurationRestore(id, conf) { AMC.AMCProgressInformation('restoring ' + conf.SelectNodes('//lwrpCommand').Count); }" & vbLf &
+        "function ConfigurationRestore(id, conf) { AMCProgressInformation('restoring ' + conf.SelectNodes('//lwrpCommand').Count); }" & vbLf &
         "function Hold(id, conf) { }" & vbLf &
         "function Fail(id, conf) { throw new Error('device said no'); }"
 

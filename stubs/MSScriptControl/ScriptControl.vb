@@ -20,6 +20,12 @@ Public Class ScriptControl
 
     Public Sub AddObject(ByVal name As String, ByVal obj As Object, Optional ByVal addMembers As Boolean = False)
         engine.SetValue(name, obj)
+        If addMembers Then
+            ' The object's public methods are global names too, each called on the object.
+            For Each method As String In obj.GetType().GetMethods().Where(Function(m) Not m.IsSpecialName).Select(Function(m) m.Name).Distinct()
+                engine.Execute("function " & method & "() { return " & name & "." & method & ".apply(" & name & ", arguments); }")
+            Next
+        End If
     End Sub
 
     Public Sub AddCode(ByVal code As String)

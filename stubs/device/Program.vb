@@ -6,7 +6,7 @@
 '
 ' StandInDevice ADDRESS [HOSTNAME] [--driver] [--advert-port N] [--http-port N] [--lwrp-port N]
 Module Program
-    Const DeviceType As String = "StandIn xNode"
+    Const DeviceType As String = "StandIn Node"
     Const KeyPattern As String = "(\w+):(""(?:[^""\\]|\\.)*""|\S*)"
     Dim Address As IPAddress
     Dim HostName As String
