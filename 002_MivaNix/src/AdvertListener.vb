@@ -34,6 +34,7 @@ Public Class AdvertListener
 
   Public Sub Dispose() Implements IDisposable.Dispose
     If socket IsNot Nothing Then socket.Close()
+    timer.Dispose()
   End Sub
 
   Public Function Forget(ByVal device As AdvertDevice) As Boolean
@@ -141,8 +142,9 @@ Public Class AdvertListener
           manager = Nothing
         End While
       Catch ex As ObjectDisposedException
-      Catch ex As SocketException
-        If ex.ErrorCode = 10004 Then Exit Sub 'The Socket was closed please don't explode my debugger every time I press restart.
+      Catch ex As SystemException When TypeOf ex Is SocketException OrElse ex.GetType() Is GetType(SystemException)
+        ' A socket failure, or the generic one thrown above when no IPv4 address was there to join.
+        If TypeOf ex Is SocketException AndAlso DirectCast(ex, SocketException).ErrorCode = 10004 Then Exit Sub 'The Socket was closed please don't explode my debugger every time I press restart.
         Dim manager As AdvertListener = DirectCast(weakRef.Target, AdvertListener)
         If manager Is Nothing Then Exit Sub
         MainThread.BeginInvoke(New Action(Of ExceptionEventArgs)(AddressOf manager.OnExceptionThrown), New ExceptionEventArgs(ex))

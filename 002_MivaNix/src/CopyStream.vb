@@ -123,7 +123,7 @@ Public Class CopyStream
                 Throw New InvalidOperationException
             Else
                 For Each i In pOutputStreams
-                    i.WriteTimeout = value
+                    If i.CanTimeout Then i.WriteTimeout = value
                 Next
             End If
         End Set

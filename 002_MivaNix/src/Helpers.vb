@@ -75,11 +75,11 @@ Public Class PacketMonitor
             Dim now = DateTime.UtcNow
 
             If Not initialized Then
-                expectedSeq = (sequenceNumber + 1) And &HFFFFFFFF
+                expectedSeq = If(sequenceNumber = Integer.MaxValue, Integer.MinValue, sequenceNumber + 1)
                 initialized = True
             Else
-                Dim seq As UInteger = CUInt(sequenceNumber)
-                Dim expectedU As UInteger = CUInt(expectedSeq)
+                Dim seq As UInteger = CUInt(sequenceNumber And &HFFFFFFFFL)
+                Dim expectedU As UInteger = CUInt(expectedSeq And &HFFFFFFFFL)
 
                 ' ── record this packet’s timestamp for RollingPacketsPerSecond ──
                 packetTimeStamps.Enqueue(now)
@@ -89,17 +89,17 @@ Public Class PacketMonitor
                     packetTimeStamps.Dequeue()
                 End While
 
-                ' now compute any gap for loss tracking
-                Dim gap = sequenceNumber - expectedSeq
-                ' Only gaps of 1 to 999 count as loss. Duplicates, reordered packets (gap of zero
-                ' or less) and jumps of 1000 or more add nothing, yet the expected number still
-                ' moves to sequenceNumber + 1 below.
+                ' now compute any gap for loss tracking, modulo 2^32 so that it holds across a wrap
+                Dim gap = (CLng(seq) - expectedU) And &HFFFFFFFFL
+                ' Only gaps of 1 to 999 count as loss. Duplicates (gap of zero), reordered packets
+                ' (a gap just under 2^32) and jumps of 1000 or more add nothing, yet the expected
+                ' number still moves to sequenceNumber + 1 below.
                 If gap > 0 AndAlso gap < 1000 Then
-                    packetLost += gap
-                    recentLostCounts.Enqueue(gap)
+                    packetLost += CInt(gap)
+                    recentLostCounts.Enqueue(CInt(gap))
                     recentTimestamps.Enqueue(now)
                 End If
-                expectedSeq = (sequenceNumber + 1) And &HFFFFFFFF
+                expectedSeq = If(sequenceNumber = Integer.MaxValue, Integer.MinValue, sequenceNumber + 1)
             End If
 
             packetCount += 1
@@ -272,7 +272,8 @@ Public Class BitReader
             Loop
             Dim index As Integer = Math.Max(bufferLength - count, 0)
             Dim difference As Integer = bufferLength - index
-            result = (result << difference) + (buffer >> index)
+            ' The shift is arithmetic, so the bits above those taken are masked off.
+            result = (result << difference) + If(index = 0, buffer, (buffer >> index) And (Integer.MaxValue >> (index - 1)))
             count -= difference
             bufferLength = index
             ' This keeps only the unconsumed low bits. With 5 left, the mask is 2^5 - 1 = 31.

@@ -67,7 +67,7 @@ Public NotInheritable Class Http
         If requestUri Is Nothing Then
             Throw New ArgumentNullException("requestUri")
         End If
-        If requestUri.Scheme <> "http" Then
+        If requestUri.Scheme <> Uri.UriSchemeHttp AndAlso requestUri.Scheme <> Uri.UriSchemeHttps Then
             Throw New ArgumentException("Protocol is not HTTP", "requestUri")
         End If
 
@@ -126,7 +126,7 @@ Public NotInheritable Class Http
             Throw New ArgumentNullException("request")
         End If
 
-        Dim httpRequest As HttpWebRequest = DirectCast(request, HttpWebRequest)
+        Dim httpRequest As HttpWebRequest = TryCast(request, HttpWebRequest)
         If httpRequest Is Nothing Then
             Throw New ArgumentException("Type of request is not HttpWebRequest", "request")
         End If

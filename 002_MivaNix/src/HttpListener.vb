@@ -18,7 +18,7 @@ Public Class HttpListener
             Dim listener As New TcpListener(DirectCast(state, IPEndPoint))
             listener.Start()
             Do
-                Dim stream As New NetworkStream(listener.AcceptSocket())
+                Dim stream As New NetworkStream(listener.AcceptSocket(), True)
                 Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf ReceiveRequests), stream)
             Loop
         Catch ex As Exception

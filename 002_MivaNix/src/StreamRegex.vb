@@ -63,8 +63,8 @@ Public NotInheritable Class StreamRegex
                         Return tokens(tokenIndex)
                     End If
                 Else
-                    ' On mismatch, reset.
-                    tokenMatches(tokenIndex) = 0
+                    ' On mismatch, reset. The current byte may itself start the token again.
+                    tokenMatches(tokenIndex) = If(current = tokens(tokenIndex)(0), 1, 0)
                 End If
             Next
 
@@ -104,8 +104,9 @@ Public NotInheritable Class StreamRegex
 
             ' If we reached the end of the stream return the empty array
             If current < 0 Then
-                ' Bytes held back as a partial match are not written to output, whether the
-                ' scan stops at the end of the stream or at the limit.
+                ' Bytes held back as a partial match are written to output, whether the scan
+                ' stops at the end of the stream or at the limit.
+                WriteHeldBytes(output, tokens, tokenMatches)
                 Return StreamRegex.EndOfStream
             End If
 
@@ -147,8 +148,10 @@ Public NotInheritable Class StreamRegex
                     If numBytesToFlush < tokenMatches(tokenIndex) Then
                         output.Write(tokens(tokenIndex), 0, tokenMatches(tokenIndex) - numBytesToFlush)
                     End If
-                    ' And reset the token match counter
-                    tokenMatches(tokenIndex) = 0
+                    ' And reset the token match counter. If the current byte starts the token
+                    ' again, it is held like any other partial match.
+                    tokenMatches(tokenIndex) = If(current = tokens(tokenIndex)(0), 1, 0)
+                    If tokenMatches(tokenIndex) > 0 Then canWriteCurrent = False
                 End If
             Next
 
@@ -162,8 +165,18 @@ Public NotInheritable Class StreamRegex
         Loop
 
         ' Max reached, return null
+        WriteHeldBytes(output, tokens, tokenMatches)
         Return Nothing
 
     End Function
+
+    ''' <summary>Writes the longest partial match, which holds every byte not yet written.</summary>
+    Private Shared Sub WriteHeldBytes(output As Stream, tokens()() As Byte, tokenMatches() As Integer)
+        Dim longest As Integer = -1
+        For i As Integer = 0 To tokens.Length - 1
+            If tokenMatches(i) > 0 AndAlso (longest < 0 OrElse tokenMatches(i) > tokenMatches(longest)) Then longest = i
+        Next
+        If longest >= 0 Then output.Write(tokens(longest), 0, tokenMatches(longest))
+    End Sub
 
 End Class

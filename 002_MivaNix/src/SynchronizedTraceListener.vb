@@ -336,6 +336,7 @@ Public Class SynchronizedTraceListener
                 Me.backlog = Nothing
                 Me.disposed = True
             End SyncLock
+            RemoveHandler listenerAdded, AddressOf Me.TryGetListener
         End If
 
         MyBase.Dispose(disposing)
@@ -348,35 +349,38 @@ Public Class SynchronizedTraceListener
     End Sub
 
     Private Sub TryGetListener()
-        ' A disposed instance never claims a registered listener, even though its handler is still
-        ' subscribed.
-        If Me.disposed OrElse listeners.Contains(Me.listenerName) = False Then
-            Exit Sub
-        End If
+        ' The instance's lock is held until the replay ends, so calls from other threads wait
+        ' and then come after the queued ones.
+        SyncLock [lock]
+            ' A disposed instance never claims a registered listener.
+            If Me.disposed OrElse listeners.Contains(Me.listenerName) = False Then
+                Exit Sub
+            End If
 
-        ' The target must be set before the replay. Each queued delegate calls this class's
-        ' override again, which then forwards instead of queuing.
-        Me.listener = listeners(Me.listenerName)
-        listeners.Remove(Me.listenerName)
-        Me.listenerName = Nothing
-        RemoveHandler listenerAdded, AddressOf Me.TryGetListener
+            ' The target must be set before the replay. Each queued delegate calls this class's
+            ' override again, which then forwards instead of queuing.
+            Me.listener = listeners(Me.listenerName)
+            listeners.Remove(Me.listenerName)
+            Me.listenerName = Nothing
+            RemoveHandler listenerAdded, AddressOf Me.TryGetListener
 
-        'execute commands stored in backlog
-        Dim command As Tuple(Of [Delegate], Object())
-        While Me.backlog.Count > 0
-            command = Me.backlog.Dequeue
-            ' DynamicInvoke spreads the stored array over the method's parameters. An exception
-            ' from the target arrives wrapped in a TargetInvocationException and reaches the
-            ' caller of AddListener or of the constructor.
-            command.Item1.DynamicInvoke(command.Item2)
-        End While
-        Me.backlog = Nothing
+            'execute commands stored in backlog
+            Dim command As Tuple(Of [Delegate], Object())
+            While Me.backlog.Count > 0
+                command = Me.backlog.Dequeue
+                ' DynamicInvoke spreads the stored array over the method's parameters. An exception
+                ' from the target arrives wrapped in a TargetInvocationException and reaches the
+                ' caller of AddListener or of the constructor.
+                command.Item1.DynamicInvoke(command.Item2)
+            End While
+            Me.backlog = Nothing
 
-        ' Several Flush calls made before the target was found become a single flush after all
-        ' queued calls.
-        If Me.flushBacklog Then
-            Me.listener.Flush()
-        End If
+            ' Several Flush calls made before the target was found become a single flush after all
+            ' queued calls.
+            If Me.flushBacklog Then
+                Me.listener.Flush()
+            End If
+        End SyncLock
     End Sub
 
     Private Class TraceListenerCollection

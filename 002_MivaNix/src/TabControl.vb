@@ -81,6 +81,7 @@ Public Class TabControl
     Protected Overrides Sub OnControlRemoved(ByVal e As System.Windows.Forms.ControlEventArgs)
 
         ' Items are removed by Name, so pages need distinct names for the right item to go.
+        RemoveHandler e.Control.TextChanged, AddressOf tabPage_TextChanged
         tabMenu.Items.RemoveByKey(e.Control.Name)
         MyBase.OnControlRemoved(e)
 
@@ -298,7 +299,7 @@ Public Class TabControl
                 ' The first time the UpDown is created set the TabPage names in the menu
                 If Not tabNamesFixed Then
                     ' This runs once, the first time an up-down window appears.
-                    For i As Integer = 0 To 3
+                    For i As Integer = 0 To TabCount - 1
                         tabMenu.Items(i).Text = TabPages(i).Text
                     Next
                     tabNamesFixed = True

@@ -30,10 +30,10 @@ Public Class amcScriptInterface
             If Len(m_OutputFile) > 0 Then
                 Dim tmp As String = m_OutputFile
                 ' Example: output "C:\out\report.txt" and attachment "log.csv" give "C:\out\report
-                ' log.csv". A name with no dot is used whole, and with no output file the result
-                ' is "".
+                ' log.csv". A name with no dot (a dot in a folder's name doesn't count) is used
+                ' whole, and with no output file the result is "".
                 Dim ExtPos As Integer = InStrRev(tmp, ".")
-                If ExtPos > 0 Then tmp = Left(tmp, ExtPos - 1)
+                If ExtPos > tmp.LastIndexOfAny({"\"c, "/"c}) + 1 Then tmp = Left(tmp, ExtPos - 1)
                 res = tmp & " " & AttachementName
             End If
             trace.TraceEvent(TraceEventType.Verbose, 1382564366, "Attachment path name for " & AttachementName & " is " & res)
@@ -50,10 +50,11 @@ Public Class amcScriptInterface
 
         ' Every failure, including a bad address or a refused connection, is only logged and
         ' yields "". Callers cannot tell a failure from an empty reply.
+        Dim Sok As Socket = Nothing
         Try
             ' Send the LWRP command
 
-            Dim Sok As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            Sok = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
             ' Parse accepts only a literal address, not a host name. The socket is IPv4, so an
             ' IPv6 address fails at Connect.
             Dim vIpAddr As Net.IPAddress = Net.IPAddress.Parse(ipAddr)
@@ -98,6 +99,7 @@ Public Class amcScriptInterface
             res = sb.ToString
             trace.TraceEvent(TraceEventType.Verbose, 158870684, "Response from " & ipAddr & ":" & udpPort.ToString(Globalization.CultureInfo.InvariantCulture) & " is" & Environment.NewLine & res)
         Catch ex As Exception
+            If Sok IsNot Nothing Then Sok.Close()
             trace.TraceEvent(TraceEventType.Warning, 101587187, "LWRP request to " & ipAddr & ":" & udpPort & " failed" + amcutil.Because(ex, " because "))
         End Try
         Return res
@@ -111,7 +113,7 @@ Public Class amcScriptInterface
             Dim i As Integer
             ' Only lines starting with the tag are kept, so the END terminator and any other lines
             ' are dropped.
-            Dim resplines() As String = Array.FindAll(resp.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries), Function(x) x.StartsWith(tag))
+            Dim resplines() As String = Array.FindAll(resp.Split(New String() {vbCrLf, vbCr}, StringSplitOptions.RemoveEmptyEntries), Function(x) x.StartsWith(tag))
             trace.TraceEvent(TraceEventType.Verbose, 252942922, "Response has " & resplines.Length & " valid lines.")
             ' When the reply is empty or nothing matches, confRoot is left unchanged.
             If resplines.Length = 0 Then Exit Sub
@@ -183,7 +185,7 @@ Public Class amcScriptInterface
 
         ' If up holds no colon, the index error on id(1) is skipped and password keeps its empty
         ' default.
-        Dim id() As String = Split(up, ":")
+        Dim id() As String = Split(up, ":", 2)
         user = id(0)
         password = id(1)
     End Sub

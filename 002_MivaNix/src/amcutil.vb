@@ -380,7 +380,7 @@ Module amcutil
     Public Sub OpenFolderExplorer(ByVal path As String)
         Try
             ' A failure to start Explorer is ignored.
-            Shell("explorer.exe " & path, AppWinStyle.NormalFocus)
+            Shell("explorer.exe """ & path & """", AppWinStyle.NormalFocus)
         Catch ex As Exception
         End Try
     End Sub

@@ -802,10 +802,10 @@ errGetSoftwareUpdateInformation:
             ' document is saved.
             If Len(xsltFilePath) > 0 Then
                 Dim xslTransform = New XslCompiledTransform()
-                Dim xmlWriter = New System.IO.StreamWriter(filename)
-                xslTransform.Load(xsltFilePath)
-                xslTransform.Transform(m_DeviceInfo, Nothing, xmlWriter)
-                xmlWriter.Close()
+                Using xmlWriter = New System.IO.StreamWriter(filename)
+                    xslTransform.Load(xsltFilePath)
+                    xslTransform.Transform(m_DeviceInfo, Nothing, xmlWriter)
+                End Using
             Else
                 m_DeviceInfo.Save(filename)
             End If

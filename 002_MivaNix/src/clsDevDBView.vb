@@ -21,7 +21,7 @@ Public Class clsDevDBView
         ' above are skipped. A repeated ipAddr within one group makes SortedList.Add throw.
         For i = 0 To devices.Count - 1
             k = GetGroupKey(devices.Item(i), GroupKey)
-            If retVal.ContainsKey(k) Then retVal.Item(k).Add(number2ipstr000(ipstr2number(devices.Item(i).SelectSingleNode("ipAddr").InnerText)), devices.Item(i))
+            If retVal.ContainsKey(k) Then retVal.Item(k).Add(number2ipstr000(ipstr2number(devices.Item(i).SelectSingleNode("ipAddr")?.InnerText)), devices.Item(i))
         Next
 
         Return retVal

@@ -43,8 +43,9 @@ Public Class clsLog
             Return m_SyslogDestHostAddr
         End Get
         Set(value As String)
-            ' The socket is cleared first. An empty host, or a failed DNS lookup that throws,
-            ' leaves syslog disabled while the host string is still stored.
+            ' The socket is closed and cleared first. An empty host, or a failed DNS lookup that
+            ' throws, leaves syslog disabled while the host string is still stored.
+            If m_Sock IsNot Nothing Then m_Sock.Close()
             m_Sock = Nothing
             m_SyslogDestHostAddr = value
             If Len(value) > 0 Then
@@ -150,7 +151,7 @@ Public Class clsLog
             ' Save log file.
             Try
                 Dim fn As String = LogPath(Now.ToString("yyyy-MM-dd") & ".xml")
-                Dim w As TextWriter = New StreamWriter(fn, True, System.Text.Encoding.ASCII)
+                Dim w As TextWriter = New StreamWriter(fn, True, System.Text.Encoding.UTF8)
                 w.WriteLine(node.OuterXml)
                 w.Close()
             Catch ex As Exception

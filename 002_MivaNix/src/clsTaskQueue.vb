@@ -40,7 +40,7 @@ Public Class clsTaskQueue
 
     Public Function CheckDevice(DeviceId As String) As Boolean
         For Each w As clsWrkBase In m_tasks
-            If w.DeviceId <> DeviceId Then Return False
+            If w.DeviceId = DeviceId Then Return False
         Next
         Return True
     End Function

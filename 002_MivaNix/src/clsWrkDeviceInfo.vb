@@ -97,9 +97,13 @@ Public Class clsWrkDeviceInfo
 
         ' Establish the response stream and capture.
         Dim request As HttpWebRequest = Http.Create(href)
+        ' The device's user and password answer its login challenge.
+        request.Credentials = New NetworkCredential(user, password)
         Dim result As IAsyncResult = request.BeginGetResponse(Nothing, Nothing)
-        If Not result.CompletedSynchronously Then
-            result.AsyncWaitHandle.WaitOne()
+        ' The request's timeout does not apply to an asynchronous call, so the wait keeps it and an
+        ' unanswered request is aborted; EndGetResponse then throws.
+        If Not result.CompletedSynchronously AndAlso Not result.AsyncWaitHandle.WaitOne(request.Timeout) Then
+            request.Abort()
         End If
         Dim response As WebResponse = Nothing
         Try
@@ -137,8 +141,8 @@ Public Class clsWrkDeviceInfo
             If TypeOf varResp Is String Then
                 Dim strResp As String = varResp.ToString()
                 Dim dstart = strResp.IndexOf("DEVN:""") + 6
-                Dim dlen = strResp.IndexOf(""""c, dstart) - dstart
-                Dim strDEVN As String = strResp.Substring(dstart, dlen)
+                Dim dlen = If(dstart < 6, -1, strResp.IndexOf(""""c, dstart) - dstart)
+                Dim strDEVN As String = If(dlen < 0, "", strResp.Substring(dstart, dlen))
                 Select Case strDEVN
                     Case "lwwd"
                         data = "<title>Dratarel IP-Audio Driver for Windows</title>"
@@ -290,7 +294,7 @@ Public Class clsWrkDeviceInfo
                 iconUrl = scripLocationBase & If(iconRefNode.InnerText.StartsWith("/"), "", "/") & iconRefNode.InnerText
             Else
                 ' Get the URL of the device's favicon. This is a bit tricky.
-                Dim head As Match = Regex.Match(data, "<head( [^>]*)?>.*?</head>", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
+                Dim head As Match = Regex.Match(data, "<head( [^>]*)?>.*?</head>", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture Or RegexOptions.Singleline)
                 If head.Success Then
                     For Each link As Match In Regex.Matches(head.Value, "<link[^>]*>", RegexOptions.IgnoreCase)
                         If Not Regex.IsMatch(link.Value, " rel=[""']shortcut icon[""']", RegexOptions.IgnoreCase) Then
@@ -300,7 +304,8 @@ Public Class clsWrkDeviceInfo
                         If Not href.Success Then
                             Continue For
                         End If
-                        iconUrl = scripLocationBase & If(href.Groups(1).Value.StartsWith("/"), "", "/") & href.Groups(1).Value
+                        ' The favicon is the device's, whatever matched the pattern; an absolute link is kept.
+                        iconUrl = New Uri(New Uri("http://" + DeviceIP + "/"), href.Groups(1).Value).AbsoluteUri
                     Next
                 End If
             End If

@@ -61,6 +61,23 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Public Sub DeviceBehindALoginIsRead()
+        Dim old As Object = SetSetting("Device_UserPassword", "secret2")
+        ' Its pages ask for a login, its home page gives the icon as a favicon, and its LWRP lines
+        ' end with CR alone.
+        Try
+            Using New StandInDevice("127.0.0.29 studio-d --password secret2 --favicon --cr")
+                Refresh("127.0.0.29")
+                Assert.True(UiThread.WaitFor(Function() Device("127.0.0.29").SelectNodes("configuration/audioSources/port").Count = 2))
+                Assert.Equal("StandIn Node", Device("127.0.0.29")("deviceType").InnerText)
+                Assert.Equal("http://127.0.0.29/icon.png", Device("127.0.0.29")("icon").InnerText)
+            End Using
+        Finally
+            SetSetting("Device_UserPassword", old)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DriverIsKnownByLwrpAlone()
         Using New StandInDevice("127.0.0.22 driver-pc --driver")
             Refresh("127.0.0.22")

@@ -63,14 +63,16 @@ Public Class EngineTests
     Public Sub DevDBViewGroupsDevices()
         Dim doc As New XmlDocument
         doc.LoadXml("<d><n><ipAddr>10.0.1.20</ipAddr><deviceType>Node</deviceType></n><n><ipAddr>10.0.1.3</ipAddr><deviceType>Node</deviceType></n>" &
-                    "<n><ipAddr>10.0.2.5</ipAddr><deviceType>Mixer</deviceType></n><n><ipAddr>10.1.0.7</ipAddr></n></d>")
+                    "<n><ipAddr>10.0.2.5</ipAddr><deviceType>Mixer</deviceType></n><n><ipAddr>10.1.0.7</ipAddr></n><n><deviceType>Mixer</deviceType></n></d>")
         Dim devices As XmlNodeList = doc.SelectNodes("d/n"), view As New clsDevDBView
         Dim byType = view.GetDeviceList(devices, amcGroupKeys.DeviceType, "(none)")
         Assert.Equal({"(other)", "Mixer", "Node"}, byType.Keys.ToArray)
         Assert.Equal({"010.000.001.003", "010.000.001.020"}, byType("Node").Keys.ToArray)
-        Assert.Equal({"10.0.1.0/255.255.255.0", "10.0.2.0/255.255.255.0", "10.1.0.0/255.255.255.0"}, view.GetDeviceList(devices, amcGroupKeys.IPv4SubnetClassC, "(all)").Keys.ToArray)
+        ' A device with no address is listed under 0.0.0.0.
+        Assert.Equal({"000.000.000.000", "010.000.002.005"}, byType("Mixer").Keys.ToArray)
+        Assert.Equal({"(other)", "10.0.1.0/255.255.255.0", "10.0.2.0/255.255.255.0", "10.1.0.0/255.255.255.0"}, view.GetDeviceList(devices, amcGroupKeys.IPv4SubnetClassC, "(all)").Keys.ToArray)
         Assert.Equal(3, view.GetDeviceList(devices, amcGroupKeys.IPv4SubnetClassB, "10.0.0.0/255.255.0.0").Single.Value.Count)
-        Assert.Equal(4, view.GetDeviceList(devices, amcGroupKeys.IPv4Address, "").Count)
+        Assert.Equal(5, view.GetDeviceList(devices, amcGroupKeys.IPv4Address, "").Count)
         Assert.Empty(view.GetDeviceList(devices, amcGroupKeys.DeviceType, "Router"))
     End Sub
 

@@ -59,6 +59,16 @@ Public Class HttpTests
         Assert.Equal(WebExceptionStatus.ProtocolError, ex.Status)
         Assert.Equal(HttpStatusCode.NotFound, DirectCast(ex.Response, HttpWebResponse).StatusCode)
         Assert.Throws(Of ArgumentException)(Function() Http.Create("ftp://127.0.0.1/x"))
+        ' Credentials can go over HTTPS.
+        Assert.Equal("https", Http.Create("https://127.0.0.1/x").RequestUri.Scheme)
+        ' When the client ends its side of the connection, the listener closes the connection too.
+        Using client As New Sockets.TcpClient("127.0.0.1", New Uri(baseUrl).Port)
+            Dim request As Byte() = Encoding.ASCII.GetBytes("GET /x HTTP/1.1" & vbCrLf & "Host: x" & vbCrLf & vbCrLf)
+            client.GetStream().Write(request, 0, request.Length)
+            client.Client.Shutdown(Sockets.SocketShutdown.Send)
+            client.ReceiveTimeout = 10000
+            Assert.StartsWith("HTTP/1.1 404", New StreamReader(client.GetStream()).ReadToEnd())
+        End Using
     End Sub
 
     <Fact>

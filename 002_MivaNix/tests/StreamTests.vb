@@ -7,6 +7,8 @@ Friend Class Recorder
 
     Public ReadOnly Lines As New List(Of String)
     Public Flushes As Integer
+    ' When set, the first Flush waits for it.
+    Public Hold As Threading.ManualResetEventSlim, Held As Boolean
 
     Public Sub New(name As String)
         MyBase.New(name)
@@ -21,8 +23,25 @@ Friend Class Recorder
     End Sub
 
     Public Overrides Sub Flush()
+        If Hold IsNot Nothing AndAlso Not Held Then
+            Held = True
+            Hold.Wait()
+        End If
         Flushes += 1
     End Sub
+End Class
+
+' A memory stream that takes a write timeout, as a network stream does.
+Friend Class TimedStream
+    Inherits MemoryStream
+
+    Public Overrides ReadOnly Property CanTimeout As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Overrides Property WriteTimeout As Integer
 End Class
 
 Public Class StreamTests
@@ -42,6 +61,22 @@ Public Class StreamTests
         SynchronizedTraceListener.AddListener(target)
         Assert.Equal(New String() {"a", "src Warning: 7 : ", "b1|"}, target.Lines.ToArray)
         Assert.Equal(1, target.Flushes)
+        ' A call from another thread during the replay comes after the queued calls and flush.
+        Dim other As String = name & "-2", route2 As New SynchronizedTraceListener(other)
+        route2.Write("queued")
+        route2.Flush()
+        Dim held As New Recorder(other) With {.Hold = New Threading.ManualResetEventSlim}
+        Dim replay As New Threading.Thread(Sub() SynchronizedTraceListener.AddListener(held)), later As New Threading.Thread(Sub() route2.Write("later"))
+        replay.Start()
+        Assert.True(UiThread.WaitFor(Function() held.Held))
+        later.Start()
+        later.Join(500)
+        Dim beforeFlush As String() = held.Lines.ToArray
+        held.Hold.Set()
+        replay.Join()
+        later.Join()
+        Assert.Equal({"queued"}, beforeFlush)
+        Assert.Equal({"queued", "later"}, held.Lines.ToArray)
     End Sub
 
     <Fact>
@@ -102,6 +137,10 @@ Public Class StreamTests
         Assert.Throws(Of InvalidOperationException)(Function() outputsOnly.Length)
         outputsOnly.Seek(0, SeekOrigin.End)
         Assert.Throws(Of InvalidOperationException)(Function() outputsOnly.Position)
+        ' A write timeout goes to the outputs that take one.
+        Dim mixed As New CopyStream(Nothing, New TimedStream, New MemoryStream)
+        mixed.WriteTimeout = 500
+        Assert.Equal(500, mixed.WriteTimeout)
     End Sub
 
     <Fact>
@@ -110,6 +149,17 @@ Public Class StreamTests
         Assert.Equal(Bytes(vbCrLf & vbCrLf), StreamRegex.Match(input, head, -1, Bytes(vbCrLf & vbCrLf), Bytes("ERROR")))
         Assert.Equal("HTTP/1.1 200 OK" & vbCrLf & "A: b", Encoding.ASCII.GetString(head.ToArray))
         Assert.Equal("body", New StreamReader(input).ReadToEnd)
+        ' A byte that breaks a partial match may start the token again.
+        Assert.Equal(Bytes("ab"), StreamRegex.Match(New MemoryStream(Bytes("xaab")), -1, Bytes("ab")))
+        Dim copied As New MemoryStream
+        Assert.Equal(Bytes("ab"), StreamRegex.Match(New MemoryStream(Bytes("xaab!")), copied, -1, Bytes("ab")))
+        Assert.Equal("xa", Encoding.ASCII.GetString(copied.ToArray))
+        ' Bytes held as a partial match are written when the stream or the limit ends.
+        For Each limit As Integer In {-1, 3}
+            copied.SetLength(0)
+            Assert.Equal(If(limit < 0, StreamRegex.EndOfStream, Nothing), StreamRegex.Match(New MemoryStream(Bytes("xya")), copied, limit, Bytes("ab")))
+            Assert.Equal("xya", Encoding.ASCII.GetString(copied.ToArray))
+        Next
     End Sub
 
     <Fact>
@@ -141,6 +191,8 @@ Public Class StreamTests
         Dim data As New MemoryStream({&HFF})
         Dim reader As New BitReader(data)
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() reader.Read(33))
+        ' A read of 25 to 31 bits is never negative.
+        Assert.Equal(&H1FFFFFF, New BitReader(New MemoryStream({&HFF, &HFF, &HFF, &HFF})).Read(25))
         reader.Dispose()
         Assert.False(data.CanRead)
         Assert.Throws(Of ObjectDisposedException)(Function() reader.Read(1))
@@ -174,6 +226,11 @@ Public Class StreamTests
         monitor.Reset()
         Assert.Equal(0, monitor.TotalLostPackets)
         Assert.Equal(0.0, monitor.RollingPacketsPerSecond)
+        ' The sequence number wraps after the largest Integer; Integer.MinValue was lost.
+        For Each seq As Integer In {Integer.MaxValue - 1, Integer.MaxValue, Integer.MinValue + 1}
+            monitor.ReportPacket(seq)
+        Next
+        Assert.Equal(1, monitor.TotalLostPackets)
     End Sub
 
     <Fact>

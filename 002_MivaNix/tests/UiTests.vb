@@ -37,6 +37,10 @@ Public Class UiTests
                     ' The page is left to the handler to remove.
                     Assert.Equal({"c2", "a0"}, closed.ToArray)
                     Assert.Equal(3, tabs.TabCount)
+                    ' A page taken out may still change its text.
+                    Dim removed As TabPage = tabs.TabPages(1)
+                    tabs.TabPages.Remove(removed)
+                    removed.Text = "Beta 2"
                 End Using
                 RemoveHandler Application.ThreadException, onError
             End Sub)

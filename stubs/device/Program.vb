@@ -2,15 +2,20 @@
 ' web page), for MivaNix's device engine. On a loopback address it serves the device's home page
 ' (with its own management pattern), system page, icon and an upload form target over HTTP, answers
 ' LWRP on TCP (VER, IP, SRC, DST, GPO, which also take settings kept as its state) and sends an
-' advert datagram to 127.0.0.1 every 2 seconds.
+' advert datagram to 127.0.0.1 every 2 seconds. --password makes its pages ask for Basic login as
+' "user"; --favicon gives its page a favicon link instead of an icon in its pattern; --cr ends LWRP
+' lines with CR alone.
 '
-' StandInDevice ADDRESS [HOSTNAME] [--driver] [--advert-port N] [--http-port N] [--lwrp-port N]
+' StandInDevice ADDRESS [HOSTNAME] [--driver] [--password P] [--favicon] [--cr] [--advert-port N] [--http-port N] [--lwrp-port N]
 Module Program
     Const DeviceType As String = "StandIn Node"
     Const KeyPattern As String = "(\w+):(""(?:[^""\\]|\\.)*""|\S*)"
     Dim Address As IPAddress
     Dim HostName As String
     Dim Driver As Boolean
+    Dim Password As String = ""
+    Dim Favicon As Boolean
+    Dim LineEnd As String = vbCrLf
     Dim LastUpload As Byte() = {}
     ' Each port is its LWRP keys with their values as written, quotes included.
     ReadOnly Ports As New Dictionary(Of String, List(Of Dictionary(Of String, String))) From {
@@ -25,6 +30,9 @@ Module Program
         For i As Integer = 0 To args.Length - 1
             Select Case args(i)
                 Case "--driver" : Driver = True
+                Case "--password" : i += 1 : Password = args(i)
+                Case "--favicon" : Favicon = True
+                Case "--cr" : LineEnd = vbCr
                 Case "--advert-port" : i += 1 : advertPort = CInt(args(i))
                 Case "--http-port" : i += 1 : httpPort = CInt(args(i))
                 Case "--lwrp-port" : i += 1 : lwrpPort = CInt(args(i))
@@ -32,7 +40,7 @@ Module Program
             End Select
         Next
         If names.Count = 0 Then
-            Console.WriteLine("usage: StandInDevice ADDRESS [HOSTNAME] [--driver] [--advert-port N] [--http-port N] [--lwrp-port N]")
+            Console.WriteLine("usage: StandInDevice ADDRESS [HOSTNAME] [--driver] [--password P] [--favicon] [--cr] [--advert-port N] [--http-port N] [--lwrp-port N]")
             Environment.Exit(2)
         End If
         Address = IPAddress.Parse(names(0))
@@ -99,14 +107,14 @@ Module Program
     ' LWRP: one reply line for each command line, or one line for each port for a query; no END line.
     Sub ServeLwrp(client As TcpClient)
         Dim reader As New StreamReader(client.GetStream())
-        Dim writer As New StreamWriter(client.GetStream(), New UTF8Encoding(False)) With {.NewLine = vbCrLf, .AutoFlush = True}
+        Dim writer As New StreamWriter(client.GetStream(), New UTF8Encoding(False)) With {.NewLine = LineEnd, .AutoFlush = True}
         Do
             Dim line As String = reader.ReadLine()
             If line Is Nothing Then Exit Do
             If line.Trim() = "" Then Continue Do
             Dim reply As String = Lwrp(line.Trim())
             Console.WriteLine("lwrp < " & line & vbLf & "lwrp > " & reply.Replace(vbCrLf, vbLf & "lwrp > "))
-            writer.WriteLine(reply)
+            writer.WriteLine(reply.Replace(vbCrLf, LineEnd))
         Loop
     End Sub
 
@@ -162,10 +170,13 @@ Module Program
             got += n
         Loop
 
-        If request(0) = "GET" AndAlso path = "/" Then
+        If Password <> "" AndAlso (path = "/" OrElse path.EndsWith(".html")) AndAlso
+           Header(head.ToString(), "Authorization") <> "Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes("user:" & Password)) Then
+            Send(stream, "HTTP/1.1 401 Unauthorized" & vbCrLf & "WWW-Authenticate: Basic realm=""device""" & vbCrLf & "Content-Length: 0" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+        ElseIf request(0) = "GET" AndAlso path = "/" Then
             Reply(stream, "text/html", Encoding.UTF8.GetBytes(
-                $"<html><head><title>{DeviceType}</title></head><body><h1>{DeviceType} {HostName}</h1>" & vbCrLf &
-                $"<!--AMC><dratarelDeviceManagementPattern id=""{DeviceType}""><icon>/icon.png</icon><systemPageURL>/system.html</systemPageURL></dratarelDeviceManagementPattern><!AMC-->" & vbCrLf &
+                $"<html><head>{If(Favicon, vbCrLf & "<link rel=""shortcut icon"" href=""/icon.png"">" & vbCrLf, "")}<title>{DeviceType}</title></head><body><h1>{DeviceType} {HostName}</h1>" & vbCrLf &
+                $"<!--AMC><dratarelDeviceManagementPattern id=""{DeviceType}"">{If(Favicon, "", "<icon>/icon.png</icon>")}<systemPageURL>/system.html</systemPageURL></dratarelDeviceManagementPattern><!AMC-->" & vbCrLf &
                 "<p><a href=""/system.html"">System</a></p><form method=""post"" action=""/upload"" enctype=""multipart/form-data""><input type=""file"" name=""file""><input type=""submit""></form></body></html>"))
         ElseIf request(0) = "GET" AndAlso path = "/system.html" Then
             Reply(stream, "text/html", Encoding.UTF8.GetBytes(
