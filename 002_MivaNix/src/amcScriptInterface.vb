@@ -185,7 +185,7 @@ Public Class amcScriptInterface
 
         ' If up holds no colon, the index error on id(1) is skipped and password keeps its empty
         ' default.
-        Dim id() As String = Split(up, ":", 2)
+        Dim id() As String = Split(up, ":")
         user = id(0)
         password = id(1)
     End Sub
