@@ -18,7 +18,7 @@ Public Class LwrpClient
         AddHandler client.Connected, AddressOf client_Connected
         AddHandler client.ExceptionThrown, AddressOf client_ExceptionThrown
         AddHandler client.ReadLine, AddressOf client_ReadLine
-        client.Connect(New IPEndPoint(address, 93))
+        client.Connect(New IPEndPoint(address, amcScriptInterface.LWRP_TCPPORT))
     End Sub
 
     Private Sub client_Connected(ByVal sender As Object, ByVal e As System.EventArgs)

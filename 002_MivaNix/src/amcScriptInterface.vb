@@ -4,7 +4,7 @@ Imports System.Xml
 <System.Runtime.InteropServices.ComVisible(True)>
 Public Class amcScriptInterface
     Private Shared ReadOnly trace As New TraceSource(NameOf(amcScriptInterface))
-    Const LWRP_UDPPORT As Integer = 93
+    Friend Const LWRP_TCPPORT As Integer = 93
     Public Event ProgressInformation(DeviceId As String, msg As String)
     Dim m_DeviceId As String
     Public m_OutputFile As String
@@ -44,8 +44,8 @@ Public Class amcScriptInterface
     End Function
 
     <System.Runtime.InteropServices.ComVisible(True)>
-    Public Function AMCExecLWRP(ipAddr As String, udpPort As Integer, commands As String) As String
-        trace.TraceEvent(TraceEventType.Verbose, 836457248, "Sending LWRP request to " & ipAddr & ":" & udpPort.ToString(Globalization.CultureInfo.InvariantCulture) & Environment.NewLine & commands)
+    Public Function AMCExecLWRP(ipAddr As String, tcpPort As Integer, commands As String) As String
+        trace.TraceEvent(TraceEventType.Verbose, 836457248, "Sending LWRP request to " & ipAddr & ":" & tcpPort.ToString(Globalization.CultureInfo.InvariantCulture) & Environment.NewLine & commands)
         Dim res As String = ""
 
         ' Every failure, including a bad address or a refused connection, is only logged and
@@ -58,7 +58,7 @@ Public Class amcScriptInterface
             ' Parse accepts only a literal address, not a host name. The socket is IPv4, so an
             ' IPv6 address fails at Connect.
             Dim vIpAddr As Net.IPAddress = Net.IPAddress.Parse(ipAddr)
-            Sok.Connect(New Net.IPEndPoint(vIpAddr, udpPort))
+            Sok.Connect(New Net.IPEndPoint(vIpAddr, tcpPort))
             Sok.Send(System.Text.Encoding.UTF8.GetBytes(commands))
 
             Dim ReceiveBuffer(2048) As Byte
@@ -97,10 +97,10 @@ Public Class amcScriptInterface
             ' Shutdown and end connection
             Sok.Close()
             res = sb.ToString
-            trace.TraceEvent(TraceEventType.Verbose, 158870684, "Response from " & ipAddr & ":" & udpPort.ToString(Globalization.CultureInfo.InvariantCulture) & " is" & Environment.NewLine & res)
+            trace.TraceEvent(TraceEventType.Verbose, 158870684, "Response from " & ipAddr & ":" & tcpPort.ToString(Globalization.CultureInfo.InvariantCulture) & " is" & Environment.NewLine & res)
         Catch ex As Exception
             If Sok IsNot Nothing Then Sok.Close()
-            trace.TraceEvent(TraceEventType.Warning, 101587187, "LWRP request to " & ipAddr & ":" & udpPort & " failed" + amcutil.Because(ex, " because "))
+            trace.TraceEvent(TraceEventType.Warning, 101587187, "LWRP request to " & ipAddr & ":" & tcpPort & " failed" + amcutil.Because(ex, " because "))
         End Try
         Return res
     End Function
@@ -108,7 +108,7 @@ Public Class amcScriptInterface
     Public Sub LWRPReadConfSubset(ipaddr As String, tag As String, conf As XmlDocument, confRoot As XmlNode, xmlElementName As String, xmlTag As String, sectionDesc As String, access As String)
         trace.TraceEvent(TraceEventType.Verbose, 13308336, "Reading config subset of " & ipaddr & ". Tag = " & tag & " conf = " & If(conf Is Nothing, "Nothing", conf.OuterXml) & " confRoot = " & If(confRoot Is Nothing, "Nothing", confRoot.OuterXml) & " xmlElementName = " & xmlElementName & " xmlTag = " & xmlTag & " sectionDesc = " & sectionDesc & " access = " & access)
         Try
-            Dim resp As String = AMCExecLWRP(ipaddr, LWRP_UDPPORT, tag & vbCrLf)
+            Dim resp As String = AMCExecLWRP(ipaddr, LWRP_TCPPORT, tag & vbCrLf)
             If String.IsNullOrEmpty(resp) Then Exit Sub
             Dim i As Integer
             ' Only lines starting with the tag are kept, so the END terminator and any other lines

@@ -21,14 +21,14 @@ Public Class clsWrkDeviceInfo
         MyBase.New(TaskType.taskTypeGetSystemInfo, DeviceId, DeviceId & " get system information", New WrkDeviceInfoArgs(DeviceId))
     End Sub
 
-    Private Sub clsWrkTest_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles MyBase.DoWork
+    Private Sub clsWrkDeviceInfo_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles MyBase.DoWork
         Dim Args As WrkDeviceInfoArgs = CType(e.Argument, WrkDeviceInfoArgs)
         Dim DeviceId As String = Args.DeviceId
-        If DeviceId = "192.168.12.143" Then
+        If DeviceId = amcutil.debugDevice Then
             amcutil.debugThread = Threading.Thread.CurrentThread
         End If
 
-        Trace.WriteLineIf(DeviceId = "192.168.12.143", "clsWrkDeviceInfo.vb:37 DeviceId = " & DeviceId)
+        Trace.WriteLineIf(DeviceId = amcutil.debugDevice, "clsWrkDeviceInfo.vb:37 DeviceId = " & DeviceId)
         Try
             ' DeviceId is IPADDR
 
@@ -36,9 +36,9 @@ Public Class clsWrkDeviceInfo
             Dim DeviceInfoProgress As New XmlDocument
             DeviceInfoProgress.InnerXml = "<dratarelDevice id='" & DeviceId & "'><operationProgress>Requesting home page " & "</operationProgress><softwareTable /></dratarelDevice>"
             ReportProgress(0, DeviceInfoProgress)
-            Trace.WriteLineIf(DeviceId = "192.168.12.143", "clsWrkDeviceInfo.vb:54 RequestDeviceHomePage")
+            Trace.WriteLineIf(DeviceId = amcutil.debugDevice, "clsWrkDeviceInfo.vb:54 RequestDeviceHomePage")
             Dim DeviceInfo As XmlDocument = RequestDeviceHomePage(DeviceId)
-            Trace.WriteLineIf(DeviceId = "192.168.12.143", "clsWrkDeviceInfo.vb:56 DeviceInfo = " & DeviceInfo?.OuterXml)
+            Trace.WriteLineIf(DeviceId = amcutil.debugDevice, "clsWrkDeviceInfo.vb:56 DeviceInfo = " & DeviceInfo?.OuterXml)
 
             ' Get (or not) AOIP's run version.
             Dim DeviceSystemProgress As New XmlDocument
@@ -57,7 +57,7 @@ Public Class clsWrkDeviceInfo
                     Dim urlSystemNote = DeviceInfo.SelectSingleNode("dratarelDevice/urlSystem")
                     If Not urlSystemNote Is Nothing Then
                         ' global only
-                        Trace.WriteLineIf(DeviceId = "192.168.12.143", "clsWrkDeviceInfo.vb:72 RequestDevicesystemPage")
+                        Trace.WriteLineIf(DeviceId = amcutil.debugDevice, "clsWrkDeviceInfo.vb:72 RequestDevicesystemPage")
                         DeviceSystemInfo = RequestDeviceSystemPage(DeviceId, urlSystemNote.InnerText)
                     End If
                 End If
@@ -137,7 +137,7 @@ Public Class clsWrkDeviceInfo
         data = RequestWebPage("http://" + szDeviceIPADDR, user, pword)
         If Len(data) = 0 Then
             ' get the manufacturer name from VER
-            Dim varResp = amc.AMCExecLWRP(szDeviceIPADDR, 93, "VER" & vbCrLf)
+            Dim varResp = amc.AMCExecLWRP(szDeviceIPADDR, amcScriptInterface.LWRP_TCPPORT, "VER" & vbCrLf)
             If TypeOf varResp Is String Then
                 Dim strResp As String = varResp.ToString()
                 Dim dstart = strResp.IndexOf("DEVN:""") + 6
@@ -151,12 +151,12 @@ Public Class clsWrkDeviceInfo
                     Case "axiamacdr"
                         data = "<title>Dratarel IP-Audio Driver for Mac</title>"
                 End Select
-                strResp = amc.AMCExecLWRP(szDeviceIPADDR, 93, "IP" & vbCrLf)
+                strResp = amc.AMCExecLWRP(szDeviceIPADDR, amcScriptInterface.LWRP_TCPPORT, "IP" & vbCrLf)
                 If Not String.IsNullOrEmpty(strResp) Then
                     dstart = strResp.IndexOf("hostname ")
                     If dstart >= 0 Then
                         dstart += "hostname ".Length
-                        dlen = strResp.IndexOfAny(New Char() {" "c, vbCrLf.Substring(0, 1)(0), vbCrLf.Substring(1, 1)(0)}, dstart) - dstart
+                        dlen = strResp.IndexOfAny(New Char() {" "c, ControlChars.Cr, ControlChars.Lf}, dstart) - dstart
                         Dim strHostname As String
                         If dlen > 0 Then
                             strHostname = strResp.Substring(dstart, dlen)
@@ -367,20 +367,20 @@ Public Class clsWrkDeviceInfo
     End Function
 
     Private Function RequestDeviceSystemPage(szDeviceIPADDR As String, href As String) As XmlDocument
-        Trace.WriteLineIf(szDeviceIPADDR = "192.168.12.143", "clsWrkDeviceInfo.vb:379 href = " & href)
+        Trace.WriteLineIf(szDeviceIPADDR = amcutil.debugDevice, "clsWrkDeviceInfo.vb:379 href = " & href)
 
         Dim DeviceInfo As XmlDocument = Nothing
-        Trace.WriteLineIf(szDeviceIPADDR = "192.168.12.143", "clsWrkDeviceInfo.vb:383 New amcScriptInterface")
+        Trace.WriteLineIf(szDeviceIPADDR = amcutil.debugDevice, "clsWrkDeviceInfo.vb:383 New amcScriptInterface")
         Dim amc As New amcScriptInterface(szDeviceIPADDR)
         Dim user As String = "user"
         Dim pword As String = ""
-        Trace.WriteLineIf(szDeviceIPADDR = "192.168.12.143", "clsWrkDeviceInfo.vb:386 amc.GetUserAndPassword")
+        Trace.WriteLineIf(szDeviceIPADDR = amcutil.debugDevice, "clsWrkDeviceInfo.vb:386 amc.GetUserAndPassword")
         amc.GetUserAndPassword(szDeviceIPADDR, user, pword)
-        Trace.WriteLineIf(szDeviceIPADDR = "192.168.12.143", "clsWrkDeviceInfo.vb:388 RequestWebPage")
+        Trace.WriteLineIf(szDeviceIPADDR = amcutil.debugDevice, "clsWrkDeviceInfo.vb:388 RequestWebPage")
         Dim data As String = RequestWebPage(href, user, pword)
-        Trace.WriteLineIf(szDeviceIPADDR = "192.168.12.143", "clsWrkDeviceInfo.vb:390 data.Length = " & data.Length)
+        Trace.WriteLineIf(szDeviceIPADDR = amcutil.debugDevice, "clsWrkDeviceInfo.vb:390 data.Length = " & data.Length)
         If Len(data) > 1 Then
-            Trace.WriteLineIf(szDeviceIPADDR = "192.168.12.143", "clsWrkDeviceInfo.vb:392 ParseDeviceSystemPage")
+            Trace.WriteLineIf(szDeviceIPADDR = amcutil.debugDevice, "clsWrkDeviceInfo.vb:392 ParseDeviceSystemPage")
             Dim DeviceSystemPage As XmlDocument = ParseDeviceSystemPage(data, szDeviceIPADDR)
             Me.ReportProgress(100, DeviceSystemPage)
             DeviceInfo = DeviceSystemPage
@@ -428,8 +428,8 @@ Public Class clsWrkDeviceInfo
     Private Class WrkDeviceInfoArgs
         Public DeviceId As String
 
-        Public Sub New(DeviceId1 As String)
-            DeviceId = DeviceId1
+        Public Sub New(DeviceId As String)
+            Me.DeviceId = DeviceId
         End Sub
     End Class
 
