@@ -339,11 +339,11 @@ errGetSoftwareUpdateInformation:
                             Dim nLWRP As Xml.XmlNode = globalContext.ChildNodes(iGlobal)
                             ' Process global lwrp command
                             If nLWRP.Name = "lwrpCommand" Then
-                                Dim nNewIP As New LWRP(nLWRP.InnerText)
+                                Dim lwrpLine As New LWRP(nLWRP.InnerText)
                                 Dim nQosSettings As Xml.XmlNode = DeviceInfo.CreateElement("qos")
 
                                 ' Get clock settings from LWRP
-                                Dim lwclkPrio As Integer = Val(nNewIP.GetValue("LWCLK_PRIO"))
+                                Dim lwclkPrio As Integer = Val(lwrpLine.GetValue("LWCLK_PRIO"))
                                 Dim lwclkMode As Integer
 
                                 If lwclkPrio > 0 Then
@@ -352,7 +352,7 @@ errGetSoftwareUpdateInformation:
                                     nQosSettings.AppendChild(lwclkPrioNode)
                                 End If
 
-                                lwclkMode = Val(nNewIP.GetValue("LWCLK_MODE"))
+                                lwclkMode = Val(lwrpLine.GetValue("LWCLK_MODE"))
                                 If lwclkMode > 0 Then
                                     Dim lwclkModeNode As Xml.XmlNode = DeviceInfo.CreateElement("lwclkMode")
                                     lwclkModeNode.InnerText = lwclkMode & ""
@@ -373,12 +373,12 @@ errGetSoftwareUpdateInformation:
                             Dim nLWSource As Xml.XmlNode = audioSources.ChildNodes(iSource)
                             ' Process audio source configuration commands
                             If nLWSource.Name = "lwrpCommand" Then
-                                Dim nNewIP As New LWRP(nLWSource.InnerText)
+                                Dim lwrpLine As New LWRP(nLWSource.InnerText)
                                 Dim szAddrStr As String
                                 Dim nNewPort As Xml.XmlNode = DeviceInfo.CreateElement("port")
 
                                 ' Get RTPA from LWRP
-                                szAddrStr = nNewIP.GetValue("RTPA")
+                                szAddrStr = lwrpLine.GetValue("RTPA")
 
                                 ' add port ID
                                 Dim nPortID As Xml.XmlNode = DeviceInfo.CreateElement("id")
@@ -389,7 +389,7 @@ errGetSoftwareUpdateInformation:
                                 nNewPort.AppendChild(nPortID)
 
                                 Dim nPortName As Xml.XmlNode = DeviceInfo.CreateElement("name")
-                                nPortName.InnerText = nNewIP.GetValue("PSNM")
+                                nPortName.InnerText = lwrpLine.GetValue("PSNM")
                                 nNewPort.AppendChild(nPortName)
 
                                 Dim nPortChannel_string As String = Nothing
@@ -397,24 +397,24 @@ errGetSoftwareUpdateInformation:
                                 Dim nPortChannel As Xml.XmlNode
                                 ' LWSE takes precedence over RTPE; if neither is "1" the source is
                                 ' reported as disabled, but its channel is still derived.
-                                If nNewIP.GetValue("LWSE").Trim = "1" Then
-                                    nPortChannel_string = amcutil.AddressToChannel(nNewIP.GetValue("LWSA"))
+                                If lwrpLine.GetValue("LWSE").Trim = "1" Then
+                                    nPortChannel_string = amcutil.AddressToChannel(lwrpLine.GetValue("LWSA"))
                                     ' Only the first matching prefix sets the state, so the order
                                     ' of these checks decides the result.
-                                    If nNewIP.GetValue("LWSA").StartsWith("239.193") Then
+                                    If lwrpLine.GetValue("LWSA").StartsWith("239.193") Then
                                         nPortState.InnerText = "backfeed"
-                                    ElseIf nNewIP.GetValue("LWSA").StartsWith("239.195") Then
+                                    ElseIf lwrpLine.GetValue("LWSA").StartsWith("239.195") Then
                                         nPortState.InnerText = "fastback"
-                                    ElseIf nNewIP.GetValue("LWSA").StartsWith("239.196") Then
+                                    ElseIf lwrpLine.GetValue("LWSA").StartsWith("239.196") Then
                                         nPortState.InnerText = "surround"
-                                    ElseIf nNewIP.GetValue("LWSA").StartsWith("239.192") Then
+                                    ElseIf lwrpLine.GetValue("LWSA").StartsWith("239.192") Then
                                         nPortState.InnerText = "fast"
                                     Else
                                         nPortState.InnerText = "other"
                                     End If
-                                ElseIf nNewIP.GetValue("RTPE").Trim = "1" Then
+                                ElseIf lwrpLine.GetValue("RTPE").Trim = "1" Then
                                     Dim pattern As String = "(\d{1,3}(?:\.\d{1,3}){3})"
-                                    Dim rt As String = amcutil.AddressToChannel(nNewIP.GetValue("RTPA"))
+                                    Dim rt As String = amcutil.AddressToChannel(lwrpLine.GetValue("RTPA"))
                                     ' This keeps the first dotted quad found in the converted
                                     ' text, which is then converted a second time.
                                     Dim match As Match = Regex.Match(rt, pattern)
@@ -422,17 +422,17 @@ errGetSoftwareUpdateInformation:
                                         rt = match.Groups(1).Value
                                     End If
                                     nPortChannel_string = amcutil.AddressToChannel(rt)
-                                    If nNewIP.GetValue("RTPA").StartsWith("239.193") Then
+                                    If lwrpLine.GetValue("RTPA").StartsWith("239.193") Then
                                         nPortState.InnerText = "backfeed"
-                                    ElseIf nNewIP.GetValue("RTPA").StartsWith("239.195") Then
+                                    ElseIf lwrpLine.GetValue("RTPA").StartsWith("239.195") Then
                                         nPortState.InnerText = "fastback"
-                                    ElseIf nNewIP.GetValue("RTPA").StartsWith("239.192") OrElse
-                                    nNewIP.GetValue("RTPA").StartsWith("239.196") Then
+                                    ElseIf lwrpLine.GetValue("RTPA").StartsWith("239.192") OrElse
+                                    lwrpLine.GetValue("RTPA").StartsWith("239.196") Then
                                         ' Within these prefixes, NCHN of 8 means surround and RTPP
                                         ' of 12 means fast; anything else is slow.
-                                        If Val(nNewIP.GetValue("NCHN")) = 8 Then
+                                        If Val(lwrpLine.GetValue("NCHN")) = 8 Then
                                             nPortState.InnerText = "surround"
-                                        ElseIf Val(nNewIP.GetValue("RTPP")) = 12 Then
+                                        ElseIf Val(lwrpLine.GetValue("RTPP")) = 12 Then
                                             nPortState.InnerText = "fast"
                                         Else
                                             nPortState.InnerText = "slow"
@@ -442,7 +442,7 @@ errGetSoftwareUpdateInformation:
                                     End If
                                 Else
                                     Dim pattern As String = "(\d{1,3}(?:\.\d{1,3}){3})"
-                                    Dim rt As String = amcutil.AddressToChannel(nNewIP.GetValue("RTPA"))
+                                    Dim rt As String = amcutil.AddressToChannel(lwrpLine.GetValue("RTPA"))
                                     Dim match As Match = Regex.Match(rt, pattern)
                                     If match.Success Then
                                         rt = match.Groups(1).Value
@@ -475,7 +475,7 @@ errGetSoftwareUpdateInformation:
                             Dim nLWDest As Xml.XmlNode = audioDestinations.ChildNodes(iDest)
                             ' Process audio destination configuration commands
                             If nLWDest.Name = "lwrpCommand" Then
-                                Dim nNewIP As New LWRP(nLWDest.InnerText)
+                                Dim lwrpLine As New LWRP(nLWDest.InnerText)
                                 Dim nNewPort As Xml.XmlNode = DeviceInfo.CreateElement("port")
 
                                 ' add port ID
@@ -487,27 +487,27 @@ errGetSoftwareUpdateInformation:
                                 ' UInt32.MaxValue >> 17 is 0x7FFF, so only the low 15 bits are
                                 ' kept and the channel falls between 0 and 32767. A value of
                                 ' 0xEFC00001 gives 1.
-                                nPortChannel = amcutil.ipstr2number(nNewIP.GetValue("ADDR")) And (UInt32.MaxValue >> 17)
+                                nPortChannel = amcutil.ipstr2number(lwrpLine.GetValue("ADDR")) And (UInt32.MaxValue >> 17)
 
                                 Dim nPortChannelNode As Xml.XmlNode = DeviceInfo.CreateElement("channel")
                                 nPortChannelNode.InnerText = nPortChannel.ToString
                                 nNewPort.AppendChild(nPortChannelNode)
 
                                 Dim nPortName As Xml.XmlNode = DeviceInfo.CreateElement("name")
-                                nPortName.InnerText = nNewIP.GetValue("NAME")
+                                nPortName.InnerText = lwrpLine.GetValue("NAME")
                                 nNewPort.AppendChild(nPortName)
 
                                 Dim nPortMode As Xml.XmlNode = DeviceInfo.CreateElement("mode")
-                                Dim szModeStr As String = nNewIP.GetValue("NCHN")
+                                Dim szModeStr As String = lwrpLine.GetValue("NCHN")
                                 Dim nPortModeVal As Integer = 0
                                 If Len(szModeStr) > 0 Then
                                     ' Integer.Parse throws on a non-numeric NCHN, unlike Val,
                                     ' which is used elsewhere.
-                                    nPortModeVal = Integer.Parse(nNewIP.GetValue("NCHN"))
+                                    nPortModeVal = Integer.Parse(lwrpLine.GetValue("NCHN"))
                                 Else
                                     ' With no NCHN, an address starting with 239.196 counts as 8
                                     ' channels and any other counts as 0.
-                                    If nNewIP.GetValue("ADDR").StartsWith("239.196") Then nPortModeVal = 8
+                                    If lwrpLine.GetValue("ADDR").StartsWith("239.196") Then nPortModeVal = 8
                                 End If
                                 ' Both 0 and 2 show as "stereo"; other counts show as "<n>-ch",
                                 ' such as "8-ch".
@@ -532,7 +532,7 @@ errGetSoftwareUpdateInformation:
                             Dim nLWGPIO As Xml.XmlNode = gpioInputPorts.ChildNodes(iGpio)
                             ' Process gpio configuration commands
                             If nLWGPIO.Name = "lwrpCommand" Then
-                                Dim nNewIP As New LWRP(nLWGPIO.InnerText)
+                                Dim lwrpLine As New LWRP(nLWGPIO.InnerText)
                                 Dim nNewPort As Xml.XmlNode = DeviceInfo.CreateElement("port")
 
                                 ' add port ID
@@ -541,14 +541,14 @@ errGetSoftwareUpdateInformation:
                                 nNewPort.AppendChild(nPortID)
 
                                 Dim nPortChannel As Xml.XmlNode = DeviceInfo.CreateElement("channel")
-                                Dim def() As String = Split(nNewIP.GetValue("SRCA"), " ")
+                                Dim def() As String = Split(lwrpLine.GetValue("SRCA"), " ")
                                 ' Only the first space-separated token of SRCA becomes the
                                 ' channel.
                                 nPortChannel.InnerText = def(0)
                                 nNewPort.AppendChild(nPortChannel)
 
                                 Dim nPortName As Xml.XmlNode = DeviceInfo.CreateElement("name")
-                                nPortName.InnerText = nNewIP.GetValue("NAME")
+                                nPortName.InnerText = lwrpLine.GetValue("NAME")
                                 nNewPort.AppendChild(nPortName)
 
                                 gpioInputPorts.AppendChild(nNewPort)
@@ -566,18 +566,15 @@ errGetSoftwareUpdateInformation:
 
     Public Function CreateOperationNode_ConfigurationRead(doc As Xml.XmlDocument, DeviceId As String) As Xml.XmlNode
         Dim NewOperation As Xml.XmlNode = Nothing
-        Dim t As Xml.XmlNode
 
         ' Create operation
-        t = clsOperationList.CreateOperationNode(doc, "amcConfigurationManager:ConfigurationBackup", DeviceId, "[DEVUPDT]", "get configuration")
-        NewOperation = t
+        NewOperation = clsOperationList.CreateOperationNode(doc, "amcConfigurationManager:ConfigurationBackup", DeviceId, "[DEVUPDT]", "get configuration")
 
         Return NewOperation
     End Function
 
     Public Function CreateOperationNode_ConfigurationBackup(doc As Xml.XmlDocument, DeviceId As String, Optional subpath As String = Nothing) As Xml.XmlNode
         Dim NewOperation As Xml.XmlNode = Nothing
-        Dim t As Xml.XmlNode
         Dim deviceNode As Xml.XmlNode
         Dim deviceTypeNode As Xml.XmlNode
         Dim deviceTypeString As String
@@ -597,21 +594,18 @@ errGetSoftwareUpdateInformation:
         backupFileName = amcutil.ConfigarchPath(backupFileName)
 
         ' Create operation
-        t = clsOperationList.CreateOperationNode(doc, "amcConfigurationManager:ConfigurationBackup", DeviceId, "[OUTXML]" & backupFileName, "configuration backup to " & backupFileName)
-        NewOperation = t
+        NewOperation = clsOperationList.CreateOperationNode(doc, "amcConfigurationManager:ConfigurationBackup", DeviceId, "[OUTXML]" & backupFileName, "configuration backup to " & backupFileName)
 
         Return NewOperation
     End Function
 
     Public Function CreateOperationNode_ConfigurationRestore(doc As Xml.XmlDocument, DeviceId As String, confSource As String) As Xml.XmlNode
         Dim NewOperation As Xml.XmlNode = Nothing
-        Dim t As Xml.XmlNode
 
         ' Create operation
         Debug.WriteLineIf(False, Thread.CurrentThread.ManagedThreadId.ToString("00") & " > clsOperationList.CreateOperationNode(doc, ""amcConfigurationManager:ConfigurationRestore"", DeviceId, ""[INXML]"" & confSource, DeviceId & "" configuration restore from "" & confSource)")
-        t = clsOperationList.CreateOperationNode(doc, "amcConfigurationManager:ConfigurationRestore", DeviceId, "[INXML]" & confSource, "configuration restore from " & confSource)
+        NewOperation = clsOperationList.CreateOperationNode(doc, "amcConfigurationManager:ConfigurationRestore", DeviceId, "[INXML]" & confSource, "configuration restore from " & confSource)
         Debug.WriteLineIf(False, Thread.CurrentThread.ManagedThreadId.ToString("00") & " < clsOperationList.CreateOperationNode")
-        NewOperation = t
 
         Return NewOperation
     End Function
@@ -703,9 +697,9 @@ errGetSoftwareUpdateInformation:
         Debug.WriteLineIf(False, Thread.CurrentThread.ManagedThreadId.ToString("00") & " < CreateOperationNode_ConfigurationRestore")
         ' ScheduleOperations reads this element to rewrite the script URL from the old id to the
         ' new address.
-        Dim discriminator As Xml.XmlNode = WhatWillBeDone.CreateElement("newAddress")
-        discriminator.AppendChild(WhatWillBeDone.CreateTextNode(newAddress))
-        NewOperation.AppendChild(discriminator)
+        Dim newAddressNode As Xml.XmlNode = WhatWillBeDone.CreateElement("newAddress")
+        newAddressNode.AppendChild(WhatWillBeDone.CreateTextNode(newAddress))
+        NewOperation.AppendChild(newAddressNode)
 
         ' Add node to operation list
         operationList.AppendChild(NewOperation)
