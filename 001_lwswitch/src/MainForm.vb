@@ -318,7 +318,7 @@ Public Class MainForm
         Me.Close()
     End Sub
 
-    Private Sub outputBox_TextChanged(sender As Object, e As EventArgs) Handles output.TextChanged
+    Private Sub output_TextChanged(sender As Object, e As EventArgs) Handles output.TextChanged
         ' Moving the caret to the end keeps the latest trace output in view.
         output.Select(output.TextLength, 0)
         output.ScrollToCaret()

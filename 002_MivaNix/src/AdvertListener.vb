@@ -100,7 +100,7 @@ Public Class AdvertListener
       Try
         Static advertGroup As New IPAddress(New Byte() {239, 192, 255, 3})
         Dim localIP As IPAddress = DirectCast(acceptSocket.LocalEndPoint, IPEndPoint).Address
-        Dim anyIntreface As Integer = 0
+        Dim joinedInterfaces As Integer = 0
         Dim anyInterfaceException As New SystemException("Failed to join any multicast groups")
         ' When bound to Any, joins the group on every local IPv4 address. Receiving goes ahead if
         ' at least one join succeeds.
@@ -110,7 +110,7 @@ Public Class AdvertListener
           Try
             'You would hope we wouldn't fail to join multicast on the default receive interface, but I've seen cases of permissions errors with some VPNs. Switching to specific interfaces rather than Any seems to mitigate this.
             acceptSocket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, New MulticastOption(advertGroup, iface))
-            anyIntreface += 1
+            joinedInterfaces += 1
             Trace.TraceInformation("Advertisement listener joined multicast on " & iface.ToString)
           Catch ex As SocketException
             anyInterfaceException = ex
@@ -118,18 +118,18 @@ Public Class AdvertListener
           End Try
         Next iface
         ' Throws the last join failure, or the generic exception if no IPv4 address was tried.
-        If anyIntreface = 0 Then Throw anyInterfaceException
+        If joinedInterfaces = 0 Then Throw anyInterfaceException
         Dim endPoint As EndPoint = New IPEndPoint(0, 0)
         ' VB array bounds are inclusive, so this holds 1472 bytes.
         Dim buffer As Byte() = New Byte(1471) {}
-        Dim recvBgErr = False
+        Dim tooBigTraced = False
         While True
           Try
             acceptSocket.ReceiveFrom(buffer, 0, buffer.Length, SocketFlags.None, endPoint)
-          Catch ex As SocketException When ex.ErrorCode = 10040
+          Catch ex As SocketException When ex.ErrorCode = SocketError.MessageSize
             ' The sender is still recorded below. The warning is only traced once per thread.
-            If Not recvBgErr Then Trace.TraceWarning("Received a packet that's too big (>1472 bytes) from " & DirectCast(endPoint, IPEndPoint).Address.ToString)
-            recvBgErr = True
+            If Not tooBigTraced Then Trace.TraceWarning("Received a packet that's too big (>1472 bytes) from " & DirectCast(endPoint, IPEndPoint).Address.ToString)
+            tooBigTraced = True
           End Try
           ' The listener is held only weakly, so this thread never keeps it alive. Once it is
           ' collected, the thread exits and the Finally closes its socket.
@@ -144,7 +144,7 @@ Public Class AdvertListener
       Catch ex As ObjectDisposedException
       Catch ex As SystemException When TypeOf ex Is SocketException OrElse ex.GetType() Is GetType(SystemException)
         ' A socket failure, or the generic one thrown above when no IPv4 address was there to join.
-        If TypeOf ex Is SocketException AndAlso DirectCast(ex, SocketException).ErrorCode = 10004 Then Exit Sub 'The Socket was closed please don't explode my debugger every time I press restart.
+        If TypeOf ex Is SocketException AndAlso DirectCast(ex, SocketException).ErrorCode = SocketError.Interrupted Then Exit Sub 'The Socket was closed please don't explode my debugger every time I press restart.
         Dim manager As AdvertListener = DirectCast(weakRef.Target, AdvertListener)
         If manager Is Nothing Then Exit Sub
         MainThread.BeginInvoke(New Action(Of ExceptionEventArgs)(AddressOf manager.OnExceptionThrown), New ExceptionEventArgs(ex))

@@ -224,7 +224,7 @@ Public Class HttpListenerRequest
                 retVal.Complete(True)
                 Return retVal
             Else
-                Return BaseStream.BeginRead(buffer, offset, CInt(Math.Min(CType(count, Long), bytesLeft)), callback, state)
+                Return BaseStream.BeginRead(buffer, offset, CInt(Math.Min(count, bytesLeft)), callback, state)
             End If
         End Function
 
@@ -243,7 +243,7 @@ Public Class HttpListenerRequest
             If bytesLeft = 0 Then
                 Return 0
             Else
-                Dim bytesRead As Integer = BaseStream.Read(buffer, offset, CInt(Math.Min(CType(count, Long), bytesLeft)))
+                Dim bytesRead As Integer = BaseStream.Read(buffer, offset, CInt(Math.Min(count, bytesLeft)))
                 bytesLeft -= bytesRead
                 Return bytesRead
             End If

@@ -168,7 +168,7 @@ Public Class TabControl
             Dim drawRect As Rectangle = GetTabDrawRect(i)
 
             ' Background
-            Dim tabBounds As Boolean = tabRect.Contains(cursorPosition)
+            Dim hoverTab As Boolean = tabRect.Contains(cursorPosition)
             Using path As GraphicsPath = New GraphicsPath()
                 ' The outline is the left side, then 6 px arcs for the top corners, then the right
                 ' side, left open along the bottom.
@@ -178,14 +178,14 @@ Public Class TabControl
                 path.AddLine(drawRect.Right - 1, drawRect.Y + 3, drawRect.Right - 1, drawRect.Bottom)
                 ' Selected tabs go from light gray to white, hovered tabs from light to darker
                 ' gray, and the rest stay darker throughout.
-                Using fillBrush As LinearGradientBrush = If(i = SelectedIndex, New LinearGradientBrush(drawRect, Color.FromArgb(220, 220, 220), Color.White, LinearGradientMode.Vertical), If(tabBounds, New LinearGradientBrush(drawRect, Color.FromArgb(220, 220, 220), Color.FromArgb(165, 165, 165), LinearGradientMode.Vertical), New LinearGradientBrush(drawRect, Color.FromArgb(192, 192, 192), Color.FromArgb(165, 165, 165), LinearGradientMode.Vertical)))
+                Using fillBrush As LinearGradientBrush = If(i = SelectedIndex, New LinearGradientBrush(drawRect, Color.FromArgb(220, 220, 220), Color.White, LinearGradientMode.Vertical), If(hoverTab, New LinearGradientBrush(drawRect, Color.FromArgb(220, 220, 220), Color.FromArgb(165, 165, 165), LinearGradientMode.Vertical), New LinearGradientBrush(drawRect, Color.FromArgb(192, 192, 192), Color.FromArgb(165, 165, 165), LinearGradientMode.Vertical)))
                     e.Graphics.FillPath(fillBrush, path)
                 End Using
 
                 ' Border Edge
                 e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                 Try
-                    Using edgeBrush As LinearGradientBrush = If(i = SelectedIndex, New LinearGradientBrush(drawRect, Color.FromArgb(228, 228, 228), Color.White, LinearGradientMode.Vertical), If(tabBounds, New LinearGradientBrush(drawRect, Color.FromArgb(228, 228, 228), Color.FromArgb(190, 190, 190), LinearGradientMode.Vertical), New LinearGradientBrush(drawRect, Color.FromArgb(210, 210, 210), Color.FromArgb(190, 190, 190), LinearGradientMode.Vertical)))
+                    Using edgeBrush As LinearGradientBrush = If(i = SelectedIndex, New LinearGradientBrush(drawRect, Color.FromArgb(228, 228, 228), Color.White, LinearGradientMode.Vertical), If(hoverTab, New LinearGradientBrush(drawRect, Color.FromArgb(228, 228, 228), Color.FromArgb(190, 190, 190), LinearGradientMode.Vertical), New LinearGradientBrush(drawRect, Color.FromArgb(210, 210, 210), Color.FromArgb(190, 190, 190), LinearGradientMode.Vertical)))
                         Using edgePen As Pen = New Pen(edgeBrush)
                             e.Graphics.DrawPath(edgePen, path)
                         End Using

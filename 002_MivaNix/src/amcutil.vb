@@ -23,7 +23,7 @@ Module amcutil
     Dim amc As New clsAmc
 
     ' change from Syslog severity to TraceEvent type
-    Public Function SyslogSevertyToTraceEventType(severity As SyslogSeverity) As Diagnostics.TraceEventType
+    Public Function SyslogSeverityToTraceEventType(severity As SyslogSeverity) As Diagnostics.TraceEventType
         ' Severities outside the listed cases keep this default.
         Dim eventTypeOut = TraceEventType.Information
         Select Case severity

@@ -94,7 +94,7 @@ Public Class clsLog
 
     Public Overloads Sub Log(severity As SyslogSeverity, msg As String)
         'The intent here is to send all logging through the standard .NET trace mechanism...
-        trace.TraceEvent(SyslogSevertyToTraceEventType(severity), msg.Length, msg)
+        trace.TraceEvent(SyslogSeverityToTraceEventType(severity), msg.Length, msg)
     End Sub
 
     Public Overrides Sub TraceEvent(eventCache As TraceEventCache, source As String, eventType As TraceEventType, id As Integer, message As String)
@@ -138,9 +138,9 @@ Public Class clsLog
         node.AppendChild(pnode)
         m_Messages.ChildNodes(0).AppendChild(node)
         If m_Sock IsNot Nothing And severity <= m_SyslogLevel Then
-            ' The priority is facility times 8 plus severity. syslogFacility is 1, which gives 8,
-            ' so a severity value of 3 is sent as "<11>".
-            Dim syslogString As String, priority As Integer = 8 + severity
+            ' The priority is facility times 8 plus severity, so a severity value of 3 is sent as
+            ' "<11>".
+            Dim syslogString As String, priority As Integer = syslogFacility * 8 + severity
             syslogString = "<" & priority & ">" & timeText & " iProbe: " & msg
             m_Sock.Send(System.Text.Encoding.UTF8.GetBytes(syslogString))
         End If
